@@ -20,11 +20,13 @@ Module WBextension
         pName = "Display Inline Images"
 
         'Modifico il registro solo se c'è una variazione
-        CUValue = CType(Registry.CurrentUser.OpenSubKey(IekeyPath).GetValue(pName), String)
+        Using IeKey As RegistryKey = Registry.CurrentUser.OpenSubKey(IekeyPath)
+            CUValue = CType(IeKey.GetValue(pName), String)
+        End Using
         ' The value is written only when it is missing or different, so repeated calls leave the
         ' registry untouched.
         If CUValue Is Nothing OrElse CUValue <> newValue Then
-            Registry.CurrentUser.OpenSubKey(IekeyPath, True).SetValue(pName, newValue)
+            Registry.SetValue("HKEY_CURRENT_USER\" & IekeyPath, pName, newValue)
         End If
 
     End Sub
@@ -40,8 +42,8 @@ Module WBextension
 
         If list.Count = 0 Then Return Nothing
 
-        ' When the tag occurs only once, that element is returned without checking the attribute.
-        If list.Count = 1 Or Attribute = "" Then Return list(0)
+        ' Without an attribute, the first element of the tag is returned.
+        If Attribute = "" Then Return list(0)
 
         ' The IE engine exposes the class attribute under the property name className.
         If Attribute = "class" Then Attribute = "className"
@@ -106,10 +108,9 @@ Module WBextension
                 End If
             End While
         Catch ex As Exception
-            ' Any exception while polling ends the whole application through End instead of
-            ' returning.
+            ' Any exception while polling gives False, as a timeout does.
             timeout.Stop()
-            End
+            Return False
         End Try
 
         timeout.Stop()
@@ -142,6 +143,7 @@ Module WBextension
             ' The stored value is compared through CInt, so a non-numeric value throws. That
             ' exception is caught here and returned as text.
             Dim ofVersion As String = CType(emuKey.GetValue(asmName & ".exe"), String)
+            emuKey.Close()
             'Cambio la versione del browser solo se previsto
             If (ofVersion Is Nothing OrElse CInt(ofVersion) <> BVersion) Then
                 ' The static Registry.SetValue needs the hive prefix and creates the key if it is
@@ -170,6 +172,7 @@ Module WBextension
         Dim ofVersion As String = Nothing
         ' Unlike InitIE11, exceptions here are not caught and reach the caller.
         If emuKey IsNot Nothing Then ofVersion = CType(emuKey.GetValue(asmName & ".exe"), String)
+        If emuKey IsNot Nothing Then emuKey.Close()
 
         'Cambio la versione del browser solo se previsto
         If (ofVersion Is Nothing OrElse CInt(ofVersion) <> BVersion) Then
@@ -379,7 +382,7 @@ Module WBextension
         If Not changeOk Then
             Dim exc As Exception = Marshal.GetExceptionForHR _
                   (Marshal.GetHRForLastWin32Error)
-            Debugger.Break()
+            If Debugger.IsAttached Then Debugger.Break()
         End If
 
         ' Free the allocated memory

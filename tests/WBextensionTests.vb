@@ -85,10 +85,12 @@ Public Class WBextensionTests
     End Sub
 
     <Fact>
-    Public Sub WaitGivesFalseAtTheTimeout()
+    Public Sub WaitGivesFalseAtTheTimeoutAndOnAnError()
         Dim timer As Stopwatch = Stopwatch.StartNew()
         Assert.False(Wait(New WebBrowser(), 1, 0))
         Assert.True(timer.ElapsedMilliseconds >= 1000)
+        ' Reading a browser that is not there throws while polling.
+        Assert.False(Wait(Nothing, 1, 0))
     End Sub
 
     <Fact>
