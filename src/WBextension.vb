@@ -207,7 +207,7 @@ Module WBextension
 
         ' The script returns width, height and base64 pixels separated by tabs, so the split gives
         ' exactly three parts.
-        Dim s() As String = o.ToString.Split(Convert.ToChar(9))
+        Dim s() As String = o.ToString.Split(ControlChars.Tab)
 
         Dim B() As Byte = Convert.FromBase64String(s(2))
         ' The result holds 4 header bytes and then the pixel bytes, so the array is 4 longer than
@@ -245,7 +245,7 @@ Module WBextension
         Dim o As Object = WB.Document.InvokeScript("eval", {js})
         If o Is Nothing Then Return New Byte() {}
 
-        Dim s() As String = o.ToString.Split(Convert.ToChar(9))
+        Dim s() As String = o.ToString.Split(ControlChars.Tab)
 
         Dim B() As Byte = Convert.FromBase64String(s(2))
         Dim bmp(B.Length + 3) As Byte
